@@ -423,7 +423,7 @@ Friend Class Session
                         If Reader.FieldCount > 0 Then
                             Done(DoneToken, 1, Rows(Reader), &HC1)
                         Else
-                            Done(DoneToken, 1, Reader.RecordsAffected)
+                            Done(DoneToken, 1, If(Regex.IsMatch(Statement, "^\s*(INSERT|UPDATE|DELETE|REPLACE)\b", RegexOptions.IgnoreCase), Reader.RecordsAffected, -1))
                         End If
                     End Using
                 End Using

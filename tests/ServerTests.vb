@@ -26,14 +26,6 @@ Public Class ServerTests
         Assert.Equal(2, Cnn.ExecuteScalar("SELECT COUNT(*) FROM Items"))
         Assert.EndsWith("PlainSql.db", Cnn.PhyisicalName)
     End Sub
-End Class
-Public Class CommandTests
-    Implements IDisposable
-
-    Sub Dispose() Implements IDisposable.Dispose
-        CustomCommand.ConnectionUserID = Nothing
-        CustomCommand.DefaultConnection = Nothing
-    End Sub
 
     <Fact>
     Sub ReadsAProcedureAsRows()

@@ -8,10 +8,6 @@ Public Module SqlServerStub
     Public Const DefaultPort As Integer = 14330
 
     Sub Main(ByVal Args As String())
-        If Args.Length = 0 Then
-            Console.Error.WriteLine("usage: SqlServerStub DATA_FOLDER [PORT]")
-            Environment.Exit(2)
-        End If
         Dim Port As Integer = If(Args.Length > 1, CInt(Args(1)), DefaultPort)
         Start(Args(0), Port)
         Console.WriteLine("SqlServerStub listening on 127.0.0.1:" & Port)
@@ -36,8 +32,7 @@ Public Module SqlServerStub
     End Sub
 
     Private Sub Background(ByVal Work As ThreadStart)
-        Dim Worker As New Thread(Work)
-        Worker.IsBackground = True
+        Dim Worker As New Thread(Work) With {.IsBackground = True}
         Worker.Start()
     End Sub
 
@@ -47,7 +42,6 @@ Public Module SqlServerStub
             Try
                 Dim From As New IPEndPoint(IPAddress.Any, 0)
                 Dim Request As Byte() = Udp.Receive(From)
-                If Request.Length = 0 OrElse Request(0) < 2 OrElse Request(0) > 4 Then Continue While
                 Dim Instance As String = Encoding.ASCII.GetString(Request, 1, Request.Length - 1).TrimEnd(ChrW(0))
                 Dim Text As Byte() = Encoding.ASCII.GetBytes("ServerName;" & Environment.MachineName & ";InstanceName;" & Instance & _
                                                             ";IsClustered;No;Version;15.0.2000.5;tcp;" & Port & ";;")
@@ -160,22 +154,14 @@ Friend Class TdsType
     End Function
 
     Sub WriteValue(ByVal W As BinaryWriter, ByVal Value As Object)
-        Dim Bytes As Byte()
-        If Code = &HE7 Or Code = &HA5 Then
-            If Value Is Nothing OrElse IsDBNull(Value) Then
-                W.Write(UShort.MaxValue)
-                Return
-            End If
-            Bytes = If(Code = &HE7, Encoding.Unicode.GetBytes(CStr(Value)), CType(Value, Byte()))
-            W.Write(CUShort(Bytes.Length))
-            W.Write(Bytes)
-            Return
-        End If
+        Dim Bytes As Byte(), Wide As Boolean = Code = &HE7 Or Code = &HA5
         If Value Is Nothing OrElse IsDBNull(Value) Then
-            W.Write(CByte(0))
+            If Wide Then W.Write(UShort.MaxValue) Else W.Write(CByte(0))
             Return
         End If
         Select Case Code
+            Case &HE7 : Bytes = Encoding.Unicode.GetBytes(CStr(Value))
+            Case &HA5 : Bytes = CType(Value, Byte())
             Case &H26 : Bytes = BitConverter.GetBytes(CLng(Value)) : ReDim Preserve Bytes(Size - 1)
             Case &H68 : Bytes = New Byte() {CByte(If(CBool(Value), 1, 0))}
             Case &H6D : Bytes = If(Size = 4, BitConverter.GetBytes(CSng(Value)), BitConverter.GetBytes(CDbl(Value)))
@@ -193,7 +179,7 @@ Friend Class TdsType
                 BitConverter.GetBytes(CUInt(Time.TimeOfDay.Ticks * 3 \ 100000)).CopyTo(Bytes, 4)
             Case Else : Bytes = If(TypeOf Value Is Guid, CType(Value, Guid), New Guid(CStr(Value))).ToByteArray
         End Select
-        W.Write(CByte(Bytes.Length))
+        If Wide Then W.Write(CUShort(Bytes.Length)) Else W.Write(CByte(Bytes.Length))
         W.Write(Bytes)
     End Sub
 End Class
@@ -204,7 +190,7 @@ Friend Class Session
         Public Name As String, Status As Byte, Type As TdsType, Value As Object
     End Class
 
-    Dim Client As TcpClient, Net As NetworkStream, DataFolder As String
+    Dim Client As TcpClient, Net As NetworkStream, Input As BinaryReader, DataFolder As String
     Dim Db As SqliteConnection
     Dim Out As New MemoryStream
     Dim W As New BinaryWriter(Out, Encoding.Unicode)
@@ -213,6 +199,7 @@ Friend Class Session
     Sub New(ByVal _Client As TcpClient, ByVal _DataFolder As String)
         Client = _Client
         Net = Client.GetStream
+        Input = New BinaryReader(Net)
         DataFolder = _DataFolder
     End Sub
 
@@ -223,25 +210,17 @@ Friend Class Session
                 Dim Message As Byte() = ReadMessage(Type)
                 If Message Is Nothing Then Exit While
                 Dim R As New BinaryReader(New MemoryStream(Message))
+                ' SQL batches, RPC and transaction requests start with ALL_HEADERS, which are skipped.
+                If Type = &H1 Or Type = &H3 Or Type = &HE Then R.BaseStream.Position = R.ReadUInt32
                 Select Case Type
                     Case &H12 : PreLogin()
-                    Case &H10
-                        Dim LoggedIn As Boolean = Login(Message)
-                        Send()
-                        If Not LoggedIn Then Exit While
-                        Continue While
-                    Case &H1
-                        R.BaseStream.Position = R.ReadUInt32
-                        Batch(Encoding.Unicode.GetString(R.ReadBytes(Message.Length)))
-                    Case &H3
-                        R.BaseStream.Position = R.ReadUInt32
-                        Rpc(R)
-                    Case &HE
-                        R.BaseStream.Position = R.ReadUInt32
-                        Transaction(R.ReadUInt16)
-                    Case &H6 : Done(&HFD, &H20, -1)
+                    Case &H10 : Login(Message)
+                    Case &H1 : Batch(Encoding.Unicode.GetString(R.ReadBytes(Message.Length)))
+                    Case &H3 : Rpc(R)
+                    Case &HE : Transaction(R.ReadUInt16)
                 End Select
                 Send()
+                If Type = &H10 And Db Is Nothing Then Exit While
             End While
         Catch ex As IOException
         Finally
@@ -253,25 +232,15 @@ Friend Class Session
     Private Function ReadMessage(ByRef Type As Byte) As Byte()
         Dim Message As New MemoryStream
         Do
-            Dim Header As Byte() = ReadExact(8)
-            If Header Is Nothing Then Return Nothing
+            Dim Header As Byte() = Input.ReadBytes(8)
+            If Header.Length < 8 Then Return Nothing
             Type = Header(0)
-            Dim Payload As Byte() = ReadExact((CInt(Header(2)) << 8 Or Header(3)) - 8)
-            If Payload Is Nothing Then Return Nothing
-            Message.Write(Payload, 0, Payload.Length)
+            Dim Length As Integer = (CInt(Header(2)) << 8 Or Header(3)) - 8
+            Dim Payload As Byte() = Input.ReadBytes(Length)
+            If Payload.Length < Length Then Return Nothing
+            Message.Write(Payload, 0, Length)
             If (Header(1) And 1) = 1 Then Return Message.ToArray
         Loop
-    End Function
-
-    Private Function ReadExact(ByVal Count As Integer) As Byte()
-        Dim Data(Count - 1) As Byte
-        Dim Done As Integer = 0
-        While Done < Count
-            Dim Got As Integer = Net.Read(Data, Done, Count - Done)
-            If Got = 0 Then Return Nothing
-            Done += Got
-        End While
-        Return Data
     End Function
 
     ' Sends the tokens written so far as one reply, in packets of at most 4096 bytes.
@@ -297,13 +266,13 @@ Friend Class Session
                             15, 0, 7, &HD0, 0, 0, 2, 0, 0})
     End Sub
 
-    Private Function Login(ByVal Message As Byte()) As Boolean
+    Private Sub Login(ByVal Message As Byte())
         Dim Name As String = Encoding.Unicode.GetString(Message, BitConverter.ToUInt16(Message, 68), BitConverter.ToUInt16(Message, 70) * 2)
         Dim File As String = Path.GetFullPath(Path.Combine(DataFolder, Name & ".db"))
         If Name = "" OrElse Not IO.File.Exists(File) Then
             ErrorToken(4060, 11, "Cannot open database """ & Name & """ requested by the login. The login failed.")
             Done(&HFD, 2, -1)
-            Return False
+            Return
         End If
         Db = New SqliteConnection("Data Source=" & File)
         Db.Open()
@@ -323,8 +292,7 @@ Friend Class Session
         W.Write(Program)
         W.Write(New Byte() {15, 0, 7, &HD0})
         Done(&HFD, 0, -1)
-        Return True
-    End Function
+    End Sub
 
     Private Sub Batch(ByVal Text As String)
         Dim Procedure As Match = Regex.Match(Text, "^\s*CREATE\s+PROC(?:EDURE)?\s+\[?(\w+)\]?(.*?)\bAS\b(.*)$", RegexOptions.Singleline Or RegexOptions.IgnoreCase)
@@ -340,7 +308,9 @@ Friend Class Session
 
     Private Sub Rpc(ByVal R As BinaryReader)
         Dim NameLength As Integer = R.ReadUInt16
-        Dim Name As String = If(NameLength = &HFFFF, "sp_executesql#" & R.ReadUInt16, Encoding.Unicode.GetString(R.ReadBytes(NameLength * 2)))
+        ' SqlClient names sp_executesql by its number, the only one it sends for a command.
+        Dim Name As String = "sp_executesql"
+        If NameLength = &HFFFF Then R.ReadUInt16() Else Name = Encoding.Unicode.GetString(R.ReadBytes(NameLength * 2))
         R.ReadUInt16()
         Dim Params As New List(Of Param)
         While R.BaseStream.Position < R.BaseStream.Length
@@ -350,12 +320,11 @@ Friend Class Session
             Params.Add(P)
         End While
         Dim Body As Object, First As Integer = 0
-        If Name = "sp_executesql#10" Or Name.ToLower = "sp_executesql" Then
+        If Name.ToLower = "sp_executesql" Then
             Body = Params(0).Value
             First = 2
         Else
             Name = Name.Replace("[", "").Replace("]", "")
-            If Name.ToLower.StartsWith("dbo.") Then Name = Name.Substring(4)
             Using Cmd As New SqliteCommand("SELECT body FROM stub_procedures WHERE name = @Name", Db)
                 Cmd.Parameters.Add(New SqliteParameter("@Name", Name))
                 Body = Cmd.ExecuteScalar

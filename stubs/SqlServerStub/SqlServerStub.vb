@@ -222,7 +222,8 @@ Friend Class Session
                 Send()
                 If Type = &H10 And Db Is Nothing Then Exit While
             End While
-        Catch ex As IOException
+        Catch ex As Exception
+            ' A broken or unreadable request ends this connection only.
         Finally
             Client.Close()
             If Db IsNot Nothing Then Db.Dispose()
@@ -396,7 +397,7 @@ Friend Class Session
                         End If
                     End Using
                 End Using
-            Catch ex As Exception When TypeOf ex Is SqliteException Or TypeOf ex Is InvalidCastException Or TypeOf ex Is FormatException
+            Catch ex As Exception
                 ErrorToken(50000, 16, ex.Message)
                 Return False
             End Try

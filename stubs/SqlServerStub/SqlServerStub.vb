@@ -58,7 +58,8 @@ End Module
 ''' <summary>A TDS type as it stands in TYPE_INFO.</summary>
 Friend Class TdsType
     Public Code As Byte, Size As Integer, Prec As Byte, Scale As Byte
-    Public Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
+    Public Shared ReadOnly ServerCollation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
+    Public Collation As Byte() = ServerCollation
 
     Sub New(ByVal _Code As Byte, ByVal _Size As Integer)
         Code = _Code
@@ -284,7 +285,7 @@ Friend Class Session
             Cmd.ExecuteNonQuery()
         End Using
         EnvChange(1, Encoding.Unicode.GetBytes(Name), Encoding.Unicode.GetBytes("master"), 2)
-        EnvChange(7, New TdsType(0, 0).Collation, {})
+        EnvChange(7, TdsType.ServerCollation, {})
         EnvChange(4, Encoding.Unicode.GetBytes("4096"), Encoding.Unicode.GetBytes("4096"), 2)
         Dim Program As Byte() = Encoding.Unicode.GetBytes("SqlServerStub")
         W.Write(CByte(&HAD))

@@ -555,6 +555,12 @@ Public Class CustomCommand
 
     Sub RollBack(Optional ByVal SavePointName As String = "")
 
+        ' A save point name undoes only the work after that save point; the transaction and its
+        ' connection stay open.
+        If SavePointName <> "" Then
+            CurrentTrans.Rollback(SavePointName)
+            Exit Sub
+        End If
         CurrentTrans.Rollback()
         CurrentTrans.Dispose()
         ' CurrentTrans must be Nothing before Close, or Close would return early and leave the

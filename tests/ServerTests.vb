@@ -96,6 +96,13 @@ Public Class ServerTests
         Call New CustomCommand("INSERT INTO T VALUES (2)", Cnn, CommandType.Text, Main).Execute()
         Main.Commit()
         Assert.Equal(2, Cnn.ExecuteScalar("SELECT COUNT(*) FROM T"))
+        Main.BeginTrans()
+        Main.Execute()
+        Main.Command.Transaction.Save("Second")
+        Call New CustomCommand("INSERT INTO T VALUES (2)", Cnn, CommandType.Text, Main).Execute()
+        Main.RollBack("Second")
+        Main.Commit()
+        Assert.Equal(3, Cnn.ExecuteScalar("SELECT COUNT(*) FROM T"))
     End Sub
 
     <Fact>

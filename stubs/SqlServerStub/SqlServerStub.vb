@@ -218,7 +218,7 @@ Friend Class Session
                     Case &H10 : Login(Message)
                     Case &H1 : Batch(Encoding.Unicode.GetString(R.ReadBytes(Message.Length)))
                     Case &H3 : Rpc(R)
-                    Case &HE : Transaction(R.ReadUInt16)
+                    Case &HE : Transaction(R)
                 End Select
                 Send()
                 If Type = &H10 And Db Is Nothing Then Exit While
@@ -358,13 +358,21 @@ Friend Class Session
         Done(&HFE, 0, -1)
     End Sub
 
-    Private Sub Transaction(ByVal Request As Integer)
+    Private Sub Transaction(ByVal R As BinaryReader)
+        Dim Request As Integer = R.ReadUInt16
+        If Request = 5 Then R.ReadByte()
+        Dim Name As String = Encoding.Unicode.GetString(R.ReadBytes(R.ReadByte))
+        Dim Statement As String = If(Request = 5, "BEGIN", If(Request = 7, "COMMIT", "ROLLBACK"))
+        ' Request 9 makes a save point and a rollback naming one goes back to it; the transaction
+        ' goes on after either.
+        If Request = 9 Then Statement = "SAVEPOINT """ & Name & """"
+        If Request = 8 And Name <> "" Then Statement = "ROLLBACK TO """ & Name & """"
         Dim Id As Byte() = BitConverter.GetBytes(TransactionId)
-        Dim Ok As Boolean = Run(If(Request = 5, "BEGIN", If(Request = 7, "COMMIT", "ROLLBACK")), Nothing, &HFD)
+        Dim Ok As Boolean = Run(Statement, Nothing, &HFD)
         If Ok And Request = 5 Then
             TransactionId += 1
             EnvChange(8, BitConverter.GetBytes(TransactionId), {})
-        ElseIf Ok Then
+        ElseIf Ok And (Request = 7 Or Statement = "ROLLBACK") Then
             EnvChange(If(Request = 7, 9, 10), {}, Id)
         End If
         Done(&HFD, If(Ok, 0, 2), -1)

@@ -501,11 +501,11 @@ Public Class CustomCommand
 
     ''' <summary>
     ''' The first call runs Fill once. Later calls step through the same rows, so parameter changes
-    ''' are not re-queried. The Int16 counter limits reading to 32767 rows.
+    ''' are not re-queried.
     ''' </summary>
     Function Read() As Boolean
         Static DataReader As DataTable
-        Static RowCount As Int16
+        Static RowCount As Int32
         If DataReader Is Nothing Then
             DataReader = Fill()
         End If

@@ -43,6 +43,10 @@ Public Class ServerTests
         Assert.True(Cmd.Read)
         Assert.Equal(3, Cmd.Field("Id"))
         Assert.False(Cmd.Read)
+        Dim Many As New CustomCommand("WITH RECURSIVE N(I) AS (SELECT 1 UNION ALL SELECT I + 1 FROM N WHERE I < 32768) SELECT I FROM N", CommandType:=CommandType.Text)
+        Do While Many.Read
+        Loop
+        Assert.Equal(32768, Many.Field("I"))
     End Sub
 
     <Fact>

@@ -1,6 +1,6 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' Jobs 1 to 3: describing a connection and its connection string, with no server.
+' Describing a connection and its connection string, with no server.
 Public Class ConnectionTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' Jobs 4 to 10, through the SQL Server stand-in.
+' Commands run against a server: the SQL Server stand-in.
 Public Class ServerTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-' A stand-in for Microsoft SQL Server, so that the library's server jobs can run where no SQL Server
+' A stand-in for Microsoft SQL Server, so that the library's commands can run where no SQL Server
 ' can be had. It is not SQL Server: it speaks just enough of TDS 7.4 (and of the SQL Server Browser's
 ' UDP answer) for System.Data.SqlClient, on 127.0.0.1 only, and hands every statement to SQLite.
 ' The database NAME is the file DATA_FOLDER/NAME.db; any SQL login is accepted.

@@ -270,14 +270,14 @@ Public Class CustomCommand
                 Dim ConnectionTimeOut As Integer = 30
                 Dim SuspendUser As Boolean = False
                 Dim i As Integer
-                Dim ConnectionToSVT As String
+                Dim CnnStringDisplayText As String
 
                 Cnnstr = Cnnstr.ToLower
                 i = Cnnstr.IndexOf("data source=") + "data source=".Length
-                ConnectionToSVT = Cnnstr.Substring(i).Split(";")(0)
+                CnnStringDisplayText = Cnnstr.Substring(i).Split(";")(0)
 
                 i = Cnnstr.IndexOf("initial catalog=") + "initial catalog=".Length
-                ConnectionToSVT += ";" & Cnnstr.Substring(i).Split(";")(0)
+                CnnStringDisplayText += ";" & Cnnstr.Substring(i).Split(";")(0)
 
                 Dim SubStr As String
                 i = Cnnstr.IndexOf("integrated security=")
@@ -295,9 +295,9 @@ Public Class CustomCommand
                 End If
 
 
-                Dim ConnectiinObj As New MyConnection(ConnectionToSVT & ";" & ConnectionTimeOut.ToString)
-                ConnectiinObj.SuspendUser = SuspendUser
-                Return ConnectiinObj
+                Dim ConnectionObj As New MyConnection(CnnStringDisplayText & ";" & ConnectionTimeOut.ToString)
+                ConnectionObj.SuspendUser = SuspendUser
+                Return ConnectionObj
 
             Catch
                 Return Nothing
@@ -319,7 +319,7 @@ Public Class CustomCommand
     Dim ConnectionObject As MyConnection
     Dim DataRow As DataRow
 
-    Dim ParrentCmd As CustomCommand
+    Dim ParentCmd As CustomCommand
     Dim Silent As Boolean
     Dim ClearPool As Boolean
     Sub New(ByVal CmdStr As String, _
@@ -484,11 +484,11 @@ Public Class CustomCommand
     ''' rules.
     ''' </summary>
     Function Fill() As DataTable
-        Dim SQLdadapter As New System.Data.SqlClient.SqlDataAdapter(Command)
+        Dim SQLAdapter As New System.Data.SqlClient.SqlDataAdapter(Command)
         Dim DataTable As New DataTable
         Try
             Open()
-            SQLdadapter.Fill(DataTable)
+            SQLAdapter.Fill(DataTable)
 
         Catch ex As Exception
             Throw ex
@@ -504,13 +504,13 @@ Public Class CustomCommand
     ''' are not re-queried.
     ''' </summary>
     Function Read() As Boolean
-        Static DataReader As DataTable
+        Static ReadTable As DataTable
         Static RowCount As Int32
-        If DataReader Is Nothing Then
-            DataReader = Fill()
+        If ReadTable Is Nothing Then
+            ReadTable = Fill()
         End If
-        If DataReader.Rows.Count > RowCount Then
-            DataRow = DataReader.Rows(RowCount)
+        If ReadTable.Rows.Count > RowCount Then
+            DataRow = ReadTable.Rows(RowCount)
             RowCount += 1
             Return True
         Else
@@ -530,11 +530,11 @@ Public Class CustomCommand
     Function Execute(Optional ByVal MustAffect As Boolean = False) As Integer
         Try
             Open()
-            Dim RemvalValue As Integer = Command.ExecuteNonQuery()
+            Dim AffectedRows As Integer = Command.ExecuteNonQuery()
             ' With MustAffect, zero affected rows raises EXCNoRowAffected. Close still runs in
             ' Finally.
-            If MustAffect And RemvalValue = 0 Then Throw New EXCNoRowAffected
-            Return RemvalValue
+            If MustAffect And AffectedRows = 0 Then Throw New EXCNoRowAffected
+            Return AffectedRows
 
         Catch ex As Exception
             Throw ex

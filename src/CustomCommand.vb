@@ -140,10 +140,8 @@ Public Class CustomCommand
         ''' </summary>
         Function LiveSQLCMD(ByVal Text As String) As System.Data.SqlClient.SqlCommand
             Dim LiveSQLCMDVar As System.Data.SqlClient.SqlCommand
-            Dim LiveSQLCnnVar As System.Data.SqlClient.SqlConnection
 
-            LiveSQLCnnVar = LiveConnection()
-            LiveSQLCMDVar = New System.Data.SqlClient.SqlCommand(Text, LiveSQLCnnVar)
+            LiveSQLCMDVar = New System.Data.SqlClient.SqlCommand(Text, LiveConnection())
             LiveSQLCMDVar.CommandType = CommandType.Text
 
             Return LiveSQLCMDVar
@@ -522,9 +520,7 @@ Public Class CustomCommand
     ''' Valid only after Read returned True, since DataRow is set there.
     ''' </summary>
     Function Field(ByVal FieldName As String, Optional ByVal NullToVal As Object = Nothing) As Object
-        Dim Val As Object
-        Val = DataRow.Item(FieldName)
-        Return DataTools.NullFilter(Val, NullToVal)
+        Return DataTools.NullFilter(DataRow.Item(FieldName), NullToVal)
     End Function
 
     Function Execute(Optional ByVal MustAffect As Boolean = False) As Integer
